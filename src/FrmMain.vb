@@ -176,10 +176,10 @@ Public Class FrmMain
             ' is detached again before sb is read.
             client.SetOutputCallbacksWide(New DebugOutputCallback(sb))
             ' displays the most recent exception record
-            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT, ".exr -1", DEBUG_EXECUTE.DEFAULT)
+            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT_TEXT, ".exr -1", DEBUG_EXECUTE.DEFAULT)
 
             ' switches to the exception context record
-            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT, ".ecxr", DEBUG_EXECUTE.DEFAULT)
+            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT_TEXT, ".ecxr", DEBUG_EXECUTE.DEFAULT)
             sb.AppendLine()
 
             ' retrieves the stack trace
@@ -188,10 +188,10 @@ Public Class FrmMain
 
             ' This runs after .ecxr, so the walk starts from the exception context rather than the
             ' dump's current thread state.
-            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT, "k", DEBUG_EXECUTE.DEFAULT)
+            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT_TEXT, "k", DEBUG_EXECUTE.DEFAULT)
             sb.AppendLine()
 
-            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT, "kd", DEBUG_EXECUTE.DEFAULT)
+            ctrl.ExecuteWide(DEBUG_OUTCTL.AMBIENT_TEXT, "kd", DEBUG_EXECUTE.DEFAULT)
 
             client.SetOutputCallbacksWide(Nothing)
             SetText(RTBStackTrace, sb.ToString())
