@@ -95,9 +95,9 @@ Public Class FrmMain
         If StatusStrip1.InvokeRequired Then
             StatusStrip1.Invoke(New SetCompleteDelegate(AddressOf SetComplete), New Object() {ts})
         Else
-            ' Hundredths come from Milliseconds / 10, so 83.456 s shows as "01:23.46". Minutes are
+            ' Hundredths come from Milliseconds \ 10, so 83.456 s shows as "01:23.45". Minutes are
             ' floored totals, so 75 minutes prints 75.
-            LblStatus.Text = String.Format("Symbols loaded in {0:00}:{1:00}.{2:00}", Math.Floor(ts.TotalMinutes), ts.Seconds, ts.Milliseconds / 10)
+            LblStatus.Text = String.Format("Symbols loaded in {0:00}:{1:00}.{2:00}", Math.Floor(ts.TotalMinutes), ts.Seconds, ts.Milliseconds \ 10)
         End If
     End Sub
 
@@ -195,11 +195,6 @@ Public Class FrmMain
 
             client.SetOutputCallbacksWide(Nothing)
             SetText(RTBStackTrace, sb.ToString())
-
-
-            client.Dispose()
-            ctrl.Dispose()
-            symbs.Dispose()
         Catch ex As System.ComponentModel.InvalidAsynchronousStateException
             'Method invoked on disposed control.
         Catch ex As System.ObjectDisposedException
@@ -208,6 +203,13 @@ Public Class FrmMain
             MessageBox.Show("Error reading crash dump:" + Environment.NewLine + ex.ToString() _
                             , "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
+            ' The engine session and its dump are released whether or not the analysis succeeded.
+            If client IsNot Nothing Then
+                client.Dispose()
+                ctrl.Dispose()
+                symbs.Dispose()
+                client = Nothing
+            End If
             ' The form may already be closed here, so failures while re-enabling controls are
             ' ignored.
             Try

@@ -127,7 +127,7 @@ Public Class FrmMainTests
     Public Sub ElapsedTimeShowsMinutesSecondsAndHundredths()
         Dim form As New FrmMain
         Invoke(form, "SetComplete", TimeSpan.FromSeconds(83.456))
-        Assert.Equal("Symbols loaded in 01:23.46", Control(form, "LblStatus").Text)
+        Assert.Equal("Symbols loaded in 01:23.45", Control(form, "LblStatus").Text)
         Invoke(form, "SetComplete", TimeSpan.FromMinutes(75))
         Assert.StartsWith("Symbols loaded in 75:", Control(form, "LblStatus").Text)
     End Sub
