@@ -224,7 +224,7 @@ Public Class FrmMain
         IncludeFUN = CBIncludeFun.Checked
     End Sub
 
-    Private Sub Txt_DragEnter(sender As Object, e As DragEventArgs) Handles Me.DragEnter
+    Private Sub FrmMain_DragEnter(sender As Object, e As DragEventArgs) Handles Me.DragEnter
         ' Drops are refused while an analysis is running, which is when Browse is disabled.
         ' Otherwise at least one dropped file must be a .dmp.
         If BtnBrowse.Enabled AndAlso e.Data.GetDataPresent("FileNameW") Then
@@ -235,7 +235,7 @@ Public Class FrmMain
         e.Effect = DragDropEffects.None
     End Sub
 
-    Private Sub TxtDumpPath_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop
+    Private Sub FrmMain_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop
         If Not BtnBrowse.Enabled Then Return
         ' Only the first .dmp in the drop is analysed.
         For Each droppedPath As String In CType(e.Data.GetData("FileNameW"), String())
